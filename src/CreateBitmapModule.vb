@@ -4,7 +4,7 @@ Imports System.Windows.Media.Imaging
 Imports System.Windows.Media
 Imports System.IO
 Module CreateBitmapModule
-    Private SmoothColorList As New List(Of Color)
+    Private SmoothColorList As List(Of Color) = New SmoothColorGenerator().ColorList
     ''' <summary>
     ''' Every call of the Decimal CreateBitmap overwrites this before the pixel loop reads it.
     ''' </summary>
@@ -88,7 +88,7 @@ Module CreateBitmapModule
         ' 400.
         Dim bytesPerPixel As Double = Math.Truncate((pixelFormat.BitsPerPixel + 7) / 8)
         Dim stride As Double = bytesPerPixel * IntegerArray.GetLength(0)
-        bitmap = BitmapSource.Create(IntegerArray.GetLength(0) - 1, IntegerArray.GetLength(1) - 1, horizontalResolution, verticalResolution, pixelFormat, Nothing,
+        bitmap = BitmapSource.Create(IntegerArray.GetLength(0), IntegerArray.GetLength(1), horizontalResolution, verticalResolution, pixelFormat, Nothing,
                                       Colors.ToArray, CInt(stride))
         Return bitmap
     End Function
