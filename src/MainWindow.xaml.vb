@@ -97,9 +97,9 @@ Class MainWindow
 
     End Sub
     Private Function GenerateRandomDropPoint() As Point
-        ' Random.Next excludes its upper bound. With 100 nodes, drops land on 0 to 98.
-        Dim x As Integer = rand.Next(0, TLM.Dimensions - 1)
-        Dim y As Integer = rand.Next(0, TLM.Dimensions - 1)
+        ' Random.Next excludes its upper bound. With 100 nodes, drops land on 0 to 99.
+        Dim x As Integer = rand.Next(0, TLM.Dimensions)
+        Dim y As Integer = rand.Next(0, TLM.Dimensions)
         Dim RandomPoint As Point = New Point(x, y)
         Return RandomPoint
     End Function
@@ -208,6 +208,7 @@ Class MainWindow
                 CanvasStartPoint = Nothing
                 RasterStartPoint = Nothing
                 TempLine = New Line
+                cnvTLM.Children.Add(TempLine)
             End If
         ElseIf rbtnSource.IsChecked = True Then
             DrawPoint(RasterPoint)
