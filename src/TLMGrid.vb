@@ -251,10 +251,6 @@ Public Class TLMGrid
                 pIncident(X, Y, 1) = If(Y < LastNode, pScattered(X, Y + 1, 3), 0)
                 pIncident(X, Y, 2) = If(X < LastNode, pScattered(X + 1, Y, 0), 0)
                 pIncident(X, Y, 3) = If(Y > 0, pScattered(X, Y - 1, 1), 0)
-            Next
-        Next
-        For X As Integer = 0 To LastNode
-            For Y As Integer = 0 To LastNode
                 pPressure(X, Y) = NodePressure(X, Y)
             Next
         Next
@@ -324,10 +320,10 @@ Public Class TLMGrid
             For Y As Integer = 0 To pDimensions - 1
                 Dim Sum As Double = 0
                 Dim WeightSum As Double = 0
-                For DeltaX As Integer = Math.Max(X - 1, 0) - X To Math.Min(X + 1, pDimensions - 1) - X
-                    For DeltaY As Integer = Math.Max(Y - 1, 0) - Y To Math.Min(Y + 1, pDimensions - 1) - Y
-                        Dim Weight As Double = (2 - Math.Abs(DeltaX)) * (2 - Math.Abs(DeltaY))
-                        Sum += Weight * pPressure(X + DeltaX, Y + DeltaY)
+                For NeighbourX As Integer = Math.Max(X - 1, 0) To Math.Min(X + 1, pDimensions - 1)
+                    For NeighbourY As Integer = Math.Max(Y - 1, 0) To Math.Min(Y + 1, pDimensions - 1)
+                        Dim Weight As Double = (2 - Math.Abs(NeighbourX - X)) * (2 - Math.Abs(NeighbourY - Y))
+                        Sum += Weight * pPressure(NeighbourX, NeighbourY)
                         WeightSum += Weight
                     Next
                 Next
