@@ -19,8 +19,9 @@ Module CreateBitmapModule
         sinamplitude = MaxAmplitude
 
         Dim bitmap As BitmapSource
-        Dim ImageWidth As Integer = IntegerArray.GetLength(0)
-        Dim ImageHeight As Integer = IntegerArray.GetLength(1)
+        ' Rows follow the first index and columns the second, as the canvas clicks map them.
+        Dim ImageWidth As Integer = IntegerArray.GetLength(1)
+        Dim ImageHeight As Integer = IntegerArray.GetLength(0)
 
         Dim ColorRd As List(Of Color)
         If (DistinctColorSettings = True) Then
@@ -33,8 +34,8 @@ Module CreateBitmapModule
         Dim Bcomponent As Integer = &HFF0000
         Dim IntegerMax As Double = Double.MinValue
         Dim IntegerMin As Double = Double.MaxValue
-        For y As Integer = 0 To IntegerArray.GetLength(1) - 1 Step 1
-            For x As Integer = 0 To IntegerArray.GetLength(0) - 1 Step 1
+        For y As Integer = 0 To ImageHeight - 1 Step 1
+            For x As Integer = 0 To ImageWidth - 1 Step 1
                 Dim IntegerElem As Double = Convert.ToDouble(IntegerArray(y, x))
                 Dim coneffect As Integer = 255
                 Rcomponent = Brushes.White.Color.B
@@ -72,7 +73,7 @@ Module CreateBitmapModule
                     End If
                 End If
                 If coneffect > 255 Then coneffect = 255
-                ' Pbgra32 lays bytes out blue, green, red, alpha, which is why Rcomponent holds
+                ' Bgra32 lays bytes out blue, green, red, alpha, which is why Rcomponent holds
                 ' the colour's B and Bcomponent its R.
                 Colors.Add(CByte(Rcomponent))
                 Colors.Add(CByte(Gcomponent))
@@ -83,12 +84,12 @@ Module CreateBitmapModule
 
         Dim horizontalResolution As Double = 96
         Dim verticalResolution As Double = 96
-        Dim pixelFormat As PixelFormat = PixelFormats.Pbgra32
+        Dim pixelFormat As PixelFormat = PixelFormats.Bgra32
         ' (32 + 7) / 8 truncates to 4 bytes per pixel, so a grid 100 cells wide gives a stride of
         ' 400.
         Dim bytesPerPixel As Double = Math.Truncate((pixelFormat.BitsPerPixel + 7) / 8)
-        Dim stride As Double = bytesPerPixel * IntegerArray.GetLength(0)
-        bitmap = BitmapSource.Create(IntegerArray.GetLength(0), IntegerArray.GetLength(1), horizontalResolution, verticalResolution, pixelFormat, Nothing,
+        Dim stride As Double = bytesPerPixel * ImageWidth
+        bitmap = BitmapSource.Create(ImageWidth, ImageHeight, horizontalResolution, verticalResolution, pixelFormat, Nothing,
                                       Colors.ToArray, CInt(stride))
         Return bitmap
     End Function
