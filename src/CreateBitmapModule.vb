@@ -107,12 +107,12 @@ Module CreateBitmapModule
             ColorRd = SmoothColorList
         End If
 
-        For x As Integer = 0 To Width - 1 Step 1
-            For y As Integer = 0 To Height - 1 Step 1
+        For y As Integer = 0 To Height - 1 Step 1
+            For x As Integer = 0 To Width - 1 Step 1
                 Dim rnd As Integer = IntegerArray(x, y)
-                Colors.Add(ColorRd(rnd).R)
-                Colors.Add(ColorRd(rnd).G)
                 Colors.Add(ColorRd(rnd).B)
+                Colors.Add(ColorRd(rnd).G)
+                Colors.Add(ColorRd(rnd).R)
                 Colors.Add(255)
             Next
         Next
