@@ -44,7 +44,8 @@ Module BresenhamsLineAlgorithm
             Next
         Else
             For DotArea = 0 To dy
-                px = CInt(P1.X + (dx / dy) * sx * DotArea)
+                ' dy is 0 only when both ends are the same pixel, which gives that one point.
+                px = CInt(P1.X + If(dy = 0, 0, dx / dy) * sx * DotArea)
                 py = CInt(P1.Y + sy * DotArea)
                 BresnhamList.Add(New Point(px, py))
             Next
