@@ -46,9 +46,11 @@ Class MainWindow
     End Sub
 
     Private Sub btnCreateNewRectangle_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-        ' The text is converted implicitly, so a non-numeric size throws. RunSimulation reads the
-        ' TLM field each frame and picks up the new grid.
-        TLM = New TLMGrid(txtNewRectangleDimensions.Text)
+        ' A size that is not a whole number is ignored. RunSimulation reads the TLM field each
+        ' frame and picks up the new grid.
+        Dim NewDimensions As Integer
+        If Not Integer.TryParse(txtNewRectangleDimensions.Text, NewDimensions) Then Return
+        TLM = New TLMGrid(NewDimensions)
 
         ' The mesh must be rebound because its positions and indices belong to the replaced grid.
         meshMain.Positions = TLM.Points
@@ -140,21 +142,22 @@ Class MainWindow
                     TLM.GaussianFilter = False
                 End If
                 If chkRealWorldExamples.IsChecked = True Then
+                    Dim DropInterval As Integer
                     If chkRainDrops.IsChecked = True Then
                         ' A drop fires on every step when the interval is 0, otherwise only on
-                        ' multiples of it. With 50 that is steps 0, 50, 100 and so on. Non-numeric
-                        ' text makes CInt throw.
-                        If CInt(TxtRandomDropTimeSteps.Text) <> 0 AndAlso TLM.CurrentTimeStep Mod CInt(TxtRandomDropTimeSteps.Text) <> 0 Then
+                        ' multiples of it. With 50 that is steps 0, 50, 100 and so on. No drop fires
+                        ' while the box holds no whole number.
+                        If Not Integer.TryParse(TxtRandomDropTimeSteps.Text, DropInterval) OrElse (DropInterval <> 0 AndAlso TLM.CurrentTimeStep Mod DropInterval <> 0) Then
                         Else
                             TLM.SetDeltaSources(GenerateRandomDropPoint())
                         End If
                     ElseIf chkGaussianRainDrops.IsChecked = True Then
-                        If CInt(TxtRandomDropTimeSteps.Text) <> 0 AndAlso TLM.CurrentTimeStep Mod CInt(TxtRandomDropTimeSteps.Text) <> 0 Then
+                        If Not Integer.TryParse(TxtRandomDropTimeSteps.Text, DropInterval) OrElse (DropInterval <> 0 AndAlso TLM.CurrentTimeStep Mod DropInterval <> 0) Then
                         Else
                             TLM.SetGaussianSources(GenerateRandomDropPoint())
                         End If
                     ElseIf chkBoatWake.IsChecked = True Then
-                        If CInt(TxtRandomDropTimeSteps.Text) <> 0 AndAlso TLM.CurrentTimeStep Mod CInt(TxtRandomDropTimeSteps.Text) <> 0 Then
+                        If Not Integer.TryParse(TxtRandomDropTimeSteps.Text, DropInterval) OrElse (DropInterval <> 0 AndAlso TLM.CurrentTimeStep Mod DropInterval <> 0) Then
                         Else
                             TLM.SetGaussianSources(GenerateRandomBoatPoint())
                         End If
