@@ -221,12 +221,15 @@ Class MainWindow
                 CanvasStartPoint = CanvasPoint
                 RasterStartPoint = RasterPoint
             Else
+                ' While the reflection factor is not a number, the click is ignored and the start
+                ' point stays held.
+                Dim ReflectionFactor As Decimal
+                If Not Decimal.TryParse(txtReflectionFactor.Text, ReflectionFactor) Then Return
                 CanvasEndPoint = CanvasPoint
                 RasterEndPoint = RasterPoint
                 DrawWall(RasterStartPoint, RasterEndPoint)
                 Dim WallVertices As New List(Of Point)
-                ' The reflection factor text is passed on as typed.
-                TLM.SetWalls(BresenhamsLineAlgorithm.GetBresenhamLine(CanvasStartPoint, CanvasEndPoint), txtReflectionFactor.Text)
+                TLM.SetWalls(BresenhamsLineAlgorithm.GetBresenhamLine(CanvasStartPoint, CanvasEndPoint), ReflectionFactor)
                 CanvasStartPoint = Nothing
                 RasterStartPoint = Nothing
             End If
