@@ -107,14 +107,14 @@ Class MainWindow
     End Function
     Private Function GenerateRandomBoatPoint() As Point
 
-        ' The boat moves 2 nodes per drop towards x=0. Below 2 it wraps to the far edge. Y stays
-        ' at BoatY.
-        If BoatX >= 2 Then
+        ' The boat moves 2 nodes per drop towards x=0. Below 2, or past the edge of a smaller
+        ' new grid, it wraps to the far edge. Y stays at BoatY, or the last row if that is less.
+        If BoatX >= 2 AndAlso BoatX - 2 < TLM.Dimensions Then
             BoatX = BoatX - 2
         Else
             BoatX = TLM.Dimensions - 1
         End If
-        Dim BoatPoint As New Point(BoatX, BoatY)
+        Dim BoatPoint As New Point(BoatX, Math.Min(BoatY, TLM.Dimensions - 1))
 
         Return BoatPoint
 
