@@ -142,22 +142,24 @@ Class MainWindow
                     TLM.GaussianFilter = False
                 End If
                 If chkRealWorldExamples.IsChecked = True Then
+                    ' A drop fires on every step when the interval is 0, otherwise only on multiples
+                    ' of it. With 50 that is steps 0, 50, 100 and so on. No drop fires while the box
+                    ' holds no whole number.
                     Dim DropInterval As Integer
+                    Dim IsDropStep As Boolean = Integer.TryParse(TxtRandomDropTimeSteps.Text, DropInterval) AndAlso
+                        (DropInterval = 0 OrElse TLM.CurrentTimeStep Mod DropInterval = 0)
                     If chkRainDrops.IsChecked = True Then
-                        ' A drop fires on every step when the interval is 0, otherwise only on
-                        ' multiples of it. With 50 that is steps 0, 50, 100 and so on. No drop fires
-                        ' while the box holds no whole number.
-                        If Not Integer.TryParse(TxtRandomDropTimeSteps.Text, DropInterval) OrElse (DropInterval <> 0 AndAlso TLM.CurrentTimeStep Mod DropInterval <> 0) Then
+                        If Not IsDropStep Then
                         Else
                             TLM.SetDeltaSources(GenerateRandomDropPoint())
                         End If
                     ElseIf chkGaussianRainDrops.IsChecked = True Then
-                        If Not Integer.TryParse(TxtRandomDropTimeSteps.Text, DropInterval) OrElse (DropInterval <> 0 AndAlso TLM.CurrentTimeStep Mod DropInterval <> 0) Then
+                        If Not IsDropStep Then
                         Else
                             TLM.SetGaussianSources(GenerateRandomDropPoint())
                         End If
                     ElseIf chkBoatWake.IsChecked = True Then
-                        If Not Integer.TryParse(TxtRandomDropTimeSteps.Text, DropInterval) OrElse (DropInterval <> 0 AndAlso TLM.CurrentTimeStep Mod DropInterval <> 0) Then
+                        If Not IsDropStep Then
                         Else
                             TLM.SetGaussianSources(GenerateRandomBoatPoint())
                         End If
