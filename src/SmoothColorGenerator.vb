@@ -38,17 +38,17 @@ Public Class SmoothColorGenerator
 
         ' Each per-channel step is truncated toward zero, so a gradient can stop short of ends:
         ' Red to White over 125 steps moves green by 2, ending at 248. steps must be at least 2.
-        Dim Acomp As Integer = CInt(Math.Truncate(CDbl(CInt(ends.A) - CInt(starts.A)) / CDbl((steps - 1))))
-        Dim Bcomp As Integer = CInt(Math.Truncate(CDbl(CInt(ends.R) - CInt(starts.R)) / CDbl((steps - 1))))
-        Dim Ccomp As Integer = CInt(Math.Truncate(CDbl(CInt(ends.G) - CInt(starts.G)) / CDbl((steps - 1))))
-        Dim Dcomp As Integer = CInt(Math.Truncate(CDbl(CInt(ends.B) - CInt(starts.B)) / CDbl((steps - 1))))
+        Dim AlphaStep As Integer = CInt(Math.Truncate((CInt(ends.A) - CInt(starts.A)) / (steps - 1)))
+        Dim RedStep As Integer = CInt(Math.Truncate((CInt(ends.R) - CInt(starts.R)) / (steps - 1)))
+        Dim GreenStep As Integer = CInt(Math.Truncate((CInt(ends.G) - CInt(starts.G)) / (steps - 1)))
+        Dim BlueStep As Integer = CInt(Math.Truncate((CInt(ends.B) - CInt(starts.B)) / (steps - 1)))
 
         ' Appends to ColorList, so colours from earlier calls are kept.
         For i As Integer = 0 To steps - 1
-            ColorList.Add(Color.FromArgb(CByte(starts.A + (Acomp * i)),
-                CByte(starts.R + (Bcomp * i)),
-                CByte(starts.G + (Ccomp * i)),
-                CByte(starts.B + (Dcomp * i))))
+            ColorList.Add(Color.FromArgb(CByte(starts.A + (AlphaStep * i)),
+                CByte(starts.R + (RedStep * i)),
+                CByte(starts.G + (GreenStep * i)),
+                CByte(starts.B + (BlueStep * i))))
         Next
     End Sub
 
