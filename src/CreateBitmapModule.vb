@@ -13,15 +13,15 @@ Module CreateBitmapModule
     ''' Maps each signed value to a colour and an alpha. MaxAmplitude must not be zero: a zero cell
     ''' would then divide 0 by 0, and CInt of NaN throws.
     ''' </summary>
-    Function CreateBitmap(IntegerArray(,) As Decimal, MaxAmplitude As Decimal, Optional DistinctColorSettings As Boolean = False) As BitmapSource
+    Function CreateBitmap(ValueArray(,) As Decimal, MaxAmplitude As Decimal, Optional DistinctColorSettings As Boolean = False) As BitmapSource
         Dim Colors As New List(Of Byte)
 
         sinamplitude = MaxAmplitude
 
         Dim bitmap As BitmapSource
         ' Rows follow the first index and columns the second, as the canvas clicks map them.
-        Dim ImageWidth As Integer = IntegerArray.GetLength(1)
-        Dim ImageHeight As Integer = IntegerArray.GetLength(0)
+        Dim ImageWidth As Integer = ValueArray.GetLength(1)
+        Dim ImageHeight As Integer = ValueArray.GetLength(0)
 
         Dim ColorRd As List(Of Color)
         If (DistinctColorSettings = True) Then
@@ -29,56 +29,53 @@ Module CreateBitmapModule
         Else
             ColorRd = SmoothColorList
         End If
-        Dim Rcomponent As Integer = 255
+        Dim Bcomponent As Integer = 255
         Dim Gcomponent As Integer = &HFF00
-        Dim Bcomponent As Integer = &HFF0000
-        Dim IntegerMax As Double = Double.MinValue
-        Dim IntegerMin As Double = Double.MaxValue
+        Dim Rcomponent As Integer = &HFF0000
         For y As Integer = 0 To ImageHeight - 1 Step 1
             For x As Integer = 0 To ImageWidth - 1 Step 1
-                Dim IntegerElem As Double = Convert.ToDouble(IntegerArray(y, x))
-                Dim coneffect As Integer = 255
-                Rcomponent = Brushes.White.Color.B
+                Dim ValueElem As Double = Convert.ToDouble(ValueArray(y, x))
+                Dim AlphaComponent As Integer = 255
+                Bcomponent = Brushes.White.Color.B
                 Gcomponent = Brushes.White.Color.G
-                Bcomponent = Brushes.White.Color.R
+                Rcomponent = Brushes.White.Color.R
                 ' Values under a ten-thousandth of the amplitude count as zero and are drawn
                 ' opaque white.
-                If (Convert.ToDouble(sinamplitude) * 0.0001 > Math.Abs(IntegerElem)) Then
-                    Rcomponent = Brushes.White.Color.B
+                If (Convert.ToDouble(sinamplitude) * 0.0001 > Math.Abs(ValueElem)) Then
+                    Bcomponent = Brushes.White.Color.B
                     Gcomponent = Brushes.White.Color.G
-                    Bcomponent = Brushes.White.Color.R
-                ElseIf (IntegerElem > 0) Then
-                    If (Convert.ToDouble(sinamplitude) * 0.95 < IntegerElem) Then
-                        Rcomponent = Brushes.Red.Color.B
+                    Rcomponent = Brushes.White.Color.R
+                ElseIf (ValueElem > 0) Then
+                    If (Convert.ToDouble(sinamplitude) * 0.95 < ValueElem) Then
+                        Bcomponent = Brushes.Red.Color.B
                         Gcomponent = Brushes.Red.Color.G
-                        Bcomponent = Brushes.Red.Color.R
+                        Rcomponent = Brushes.Red.Color.R
                     Else
-                        Rcomponent = Brushes.Red.Color.B
+                        Bcomponent = Brushes.Red.Color.B
                         Gcomponent = Brushes.Red.Color.G
-                        Bcomponent = Brushes.Red.Color.R
+                        Rcomponent = Brushes.Red.Color.R
                         ' Alpha grows ten times faster than the value: with amplitude 1, a value
                         ' of 0.05 gives 128, and anything from 0.1 up is clamped to 255 below.
-                        coneffect = CInt(Math.Abs(255 * IntegerElem / Convert.ToDouble(sinamplitude)) * 10)
+                        AlphaComponent = CInt(Math.Abs(255 * ValueElem / Convert.ToDouble(sinamplitude)) * 10)
                     End If
                 Else
-                    If (Convert.ToDouble(sinamplitude) * 0.95 < Math.Abs(IntegerElem)) Then
-                        Rcomponent = Brushes.Blue.Color.B
+                    If (Convert.ToDouble(sinamplitude) * 0.95 < Math.Abs(ValueElem)) Then
+                        Bcomponent = Brushes.Blue.Color.B
                         Gcomponent = Brushes.Blue.Color.G
-                        Bcomponent = Brushes.Blue.Color.R
+                        Rcomponent = Brushes.Blue.Color.R
                     Else
-                        Rcomponent = Brushes.Blue.Color.B
+                        Bcomponent = Brushes.Blue.Color.B
                         Gcomponent = Brushes.Blue.Color.G
-                        Bcomponent = Brushes.Blue.Color.R
-                        coneffect = CInt(Math.Abs(255 * IntegerElem / Convert.ToDouble(sinamplitude)) * 10)
+                        Rcomponent = Brushes.Blue.Color.R
+                        AlphaComponent = CInt(Math.Abs(255 * ValueElem / Convert.ToDouble(sinamplitude)) * 10)
                     End If
                 End If
-                If coneffect > 255 Then coneffect = 255
-                ' Bgra32 lays bytes out blue, green, red, alpha, which is why Rcomponent holds
-                ' the colour's B and Bcomponent its R.
-                Colors.Add(CByte(Rcomponent))
-                Colors.Add(CByte(Gcomponent))
+                If AlphaComponent > 255 Then AlphaComponent = 255
+                ' Bgra32 lays bytes out blue, green, red, alpha.
                 Colors.Add(CByte(Bcomponent))
-                Colors.Add(CByte(coneffect))
+                Colors.Add(CByte(Gcomponent))
+                Colors.Add(CByte(Rcomponent))
+                Colors.Add(CByte(AlphaComponent))
             Next
         Next
 
@@ -109,10 +106,10 @@ Module CreateBitmapModule
 
         For y As Integer = 0 To Height - 1 Step 1
             For x As Integer = 0 To Width - 1 Step 1
-                Dim rnd As Integer = IntegerArray(x, y)
-                Colors.Add(ColorRd(rnd).B)
-                Colors.Add(ColorRd(rnd).G)
-                Colors.Add(ColorRd(rnd).R)
+                Dim ColorIndex As Integer = IntegerArray(x, y)
+                Colors.Add(ColorRd(ColorIndex).B)
+                Colors.Add(ColorRd(ColorIndex).G)
+                Colors.Add(ColorRd(ColorIndex).R)
                 Colors.Add(255)
             Next
         Next
