@@ -149,18 +149,15 @@ Class MainWindow
                     Dim IsDropStep As Boolean = Integer.TryParse(TxtRandomDropTimeSteps.Text, DropInterval) AndAlso
                         (DropInterval = 0 OrElse TLM.CurrentTimeStep Mod DropInterval = 0)
                     If chkRainDrops.IsChecked = True Then
-                        If Not IsDropStep Then
-                        Else
+                        If IsDropStep Then
                             TLM.SetDeltaSources(GenerateRandomDropPoint())
                         End If
                     ElseIf chkGaussianRainDrops.IsChecked = True Then
-                        If Not IsDropStep Then
-                        Else
+                        If IsDropStep Then
                             TLM.SetGaussianSources(GenerateRandomDropPoint())
                         End If
                     ElseIf chkBoatWake.IsChecked = True Then
-                        If Not IsDropStep Then
-                        Else
+                        If IsDropStep Then
                             TLM.SetGaussianSources(GenerateRandomBoatPoint())
                         End If
                     End If
@@ -230,7 +227,6 @@ Class MainWindow
                 CanvasEndPoint = CanvasPoint
                 RasterEndPoint = RasterPoint
                 DrawWall(RasterStartPoint, RasterEndPoint)
-                Dim WallVertices As New List(Of Point)
                 TLM.SetWalls(BresenhamsLineAlgorithm.GetBresenhamLine(CanvasStartPoint, CanvasEndPoint), ReflectionFactor)
                 CanvasStartPoint = Nothing
                 RasterStartPoint = Nothing
